@@ -118,7 +118,7 @@ Public Class StudyTests
     End Sub
 
     ' Antennas: the Yagi's horizontal and vertical patterns differ from Omni's and point forward; a
-    ' link whose site 1 antenna points away from site 2 gets a lower margin.
+    ' link whose site 1 antenna points away from site 2 gets a lower margin, shown on the Tx row.
     <Fact>
     Public Sub YagiPatternIsDrawnAndPointsTheLink()
         Start()
@@ -146,5 +146,8 @@ Public Class StudyTests
         Assert.True(h(0) + h(1) < omni(0) + omni(1))
         WriteTiles("N45W074")
         Assert.True(LinkStudy(20, "Yagi", 21, "90") > LinkStudy(20, "Yagi", 21, "270") + 15)
+        Dim gain = Function(antenna As String) Row(Array.IndexOf(Global.RmWeb1.Module1.Lanc, antenna & " antenna relative gain (dB)"))
+        Assert.True(gain("Tx") < -15, "site 1's Yagi on the Tx row")
+        Assert.Equal(0, gain("Rx"))
     End Sub
 End Class
