@@ -1255,7 +1255,7 @@ Public Class Form1
                             Parameters(8) = Math.Max(0, CDbl(b(8)) - 1)
                         Else : Parameters(8) = b(8)
                         End If
-                        Parameters(0) = "sites"
+                        Parameters(0) = "site"
                         MySites(False)
                     Case "studyadd"
                         Parameters(8) = CStr(AddStudy())

@@ -31,7 +31,8 @@ Public Class SiteTests
         Assert.Contains("'45.6','-73.25','12','0'", Page())
     End Sub
 
-    ' My sites: the list, a change, a delete after its question, and the message when none is left.
+    ' My sites: the list, a change, a delete after its question, the map from the list after a kept
+    ' delete (cancel and submit come back to the list), and the message when none is left.
     <Fact>
     Public Sub MySitesListsChangesAndDeletes()
         Start()
@@ -47,6 +48,12 @@ Public Class SiteTests
         Assert.DoesNotContain("Alpha", File.ReadAllText(Places))
         Submit("SiteDel", 8, 5, "Gamma", 8, "0")
         Assert.Contains("Gamma", File.ReadAllText(Places))
+        Submit("position", 8)
+        Send("PosCancel")
+        Assert.Contains("SelectPlace", Page())
+        Submit("position", 8)
+        Send("PosSubmit", "45.7", "-73.7", "9", "0")
+        Assert.Contains("id=""v_1"" value=""45.7""", Page())
         Answer(DialogResult.Yes)
         Submit("SiteDel", 8, 5, "Gamma", 8, "0")
         Send("main_2")
