@@ -1012,7 +1012,7 @@ Module Module1
             thmin = i / CpuToUse * v
             thmax = (i + 1) / CpuToUse * v
             DoThread = New Threading.Thread(AddressOf CovThread)
-            DoThread.Start()
+            DoThread.Start(New Double() {thmin, thmax})
             Thread.Sleep(200)
             Application.DoEvents()
         Next
@@ -1040,12 +1040,12 @@ Module Module1
         Next
     End Sub
 
-    Sub CovThread()
-        Dim th1 As Double = thmin, th2 As Double = thmax, i As Integer, j As Integer, d0 As Integer, el2 As Double
+    Sub CovThread(ByVal thr As Object)
+        Dim th1 As Double = thr(0), th2 As Double = thr(1), i As Integer, j As Integer, d0 As Integer, el2 As Double
         Dim cth As Double, sth As Double, x0 As Integer, y0 As Integer
         Dim v As Integer, w As Integer, pf1() As Double, tmp() As Double, t1() As Byte, az As Double
         Dim signallevel As Byte, SigReceived As Double, xreso As Double
-        Dim conclus As New ITM
+        Dim conclus As New ITM, tlrp As LRparms = lrp 'This thread's own copy of the parameters
         On Error Resume Next
         d0 = UBound(Sol) / 2
         x0 = d0
@@ -1067,8 +1067,8 @@ Module Module1
                 t1(i + 3) = Clutter(v, w)
                 If j = 0 And i > 1 And Signal(v, w) = 0 Then j = i
             Next i
-            lrp.minrange = j
-            conclus.LR(lrp, pf1, LandCoverHeight, LandCoverDensity, t1, tmp)
+            tlrp.minrange = j
+            conclus.LR(tlrp, pf1, LandCoverHeight, LandCoverDensity, t1, tmp)
             az = 90 - th / DGR
             For i = j To d0
                 el2 = GetPflTilt(pf1, i <> 0)
@@ -1089,7 +1089,7 @@ Module Module1
             covprog += xreso
             If ProcessState = 0 Then Exit Sub
         Next
-        ProcessState -= 1 'This thread finished its job
+        Interlocked.Decrement(ProcessState) 'This thread finished its job
     End Sub
 
     Public Function GetElevation(ByVal lat As Double, ByVal lon As Double) As Double
