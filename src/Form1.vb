@@ -764,7 +764,7 @@ Public Class Form1
                 If t1 <> "" Then
                     b = Split(t1, Chr(9))
                     ' Fields up to index 55 are read below.
-                    If UBound(b) > 50 Then
+                    If UBound(b) > 54 Then
                         ' Field 55 of a study line is Parameters(64): 1 for a link, anything else
                         ' is drawn as coverage.
                         If CDbl(b(55)) = 1 Then

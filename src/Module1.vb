@@ -324,15 +324,16 @@ Module Module1
     End Function
 
     Private Function UrlToImage(ByVal url As String, Optional ByVal file As String = "") As String
-        Dim WC As WebClient = New WebClient
-        Dim bytes As Byte() = WC.DownloadData(url)
-        Dim ms As MemoryStream = New MemoryStream(bytes)
-        Dim bmp As Bitmap = New Bitmap(ms)
-        If file <> "" Then
-            bmp.Save(file, System.Drawing.Imaging.ImageFormat.Png)
-            Return Chr(34) + System.IO.Path.GetFileName(file) + Chr(34)
-        End If
-        Return ImageToBase64String(bmp)
+        Using WC As WebClient = New WebClient
+            Dim bytes As Byte() = WC.DownloadData(url)
+            Using ms As MemoryStream = New MemoryStream(bytes), bmp As Bitmap = New Bitmap(ms)
+                If file <> "" Then
+                    bmp.Save(file, System.Drawing.Imaging.ImageFormat.Png)
+                    Return Chr(34) + System.IO.Path.GetFileName(file) + Chr(34)
+                End If
+                Return ImageToBase64String(bmp)
+            End Using
+        End Using
     End Function
 
     Public Sub SaveSites(ByVal txt As String, Optional ByVal comma As Boolean = False)
@@ -909,7 +910,7 @@ Module Module1
             End If
             t = t + "</head>" + vbCrLf
             If Parameters(64) = 2 Then
-                t = t + "<body onload=" + Chr(34) + "initialize(" + Str(lat1) + "," + Str(lon1) + ",9,1," + GetRmSetting("HomeType", "0") + ")" + Chr(34) + ")" + vbCrLf
+                t = t + "<body onload=" + Chr(34) + "initialize(" + Str(lat1) + "," + Str(lon1) + ",9,1," + GetRmSetting("HomeType", "0") + ")" + Chr(34) + ">" + vbCrLf
             Else
                 t = t + "<body>" + vbCrLf
             End If
@@ -2001,6 +2002,8 @@ Module Module1
 
     Private Sub DownloadFile(ByVal source As String, ByRef client As WebClient) 'Download tile from web server 
         On Error Resume Next
+        RemoveHandler client.DownloadProgressChanged, AddressOf client_ProgressChanged
+        RemoveHandler client.DownloadFileCompleted, AddressOf client_DownloadCompleted
         AddHandler client.DownloadProgressChanged, AddressOf client_ProgressChanged
         AddHandler client.DownloadFileCompleted, AddressOf client_DownloadCompleted
         client.DownloadFileAsync(New Uri(source), Module1.DownloadedFile)
@@ -2213,7 +2216,10 @@ Module Module1
         oGr = System.Drawing.Graphics.FromImage(obm)
         oGr.Clear(Color.FromArgb(255, 190, 160))
         oGr.DrawString(txt, SystemFonts.IconTitleFont, lch, lcp)
-        Return ImageToBase64String(obm)
+        oGr.Dispose()
+        lch.Dispose()
+        ImageLabel = ImageToBase64String(obm)
+        obm.Dispose()
     End Function
 
     Public Function AntImage(ByVal ant As String, ByVal azt As Double, ByVal elv As Double, ByVal v As Boolean, Optional ByVal file As String = "") As String
