@@ -742,7 +742,7 @@ Public Class Form1
     End Sub
     Sub Multiple()
         Dim prbl As Boolean, t1$, html$, col$, t%
-        Dim cartlink$ = "", cartcov$ = "", xmin# = 0, xmed# = 0, zoom As Integer, a() As String, s1#, s2#, s3#, s4#, xl#, xr#, yd#, yu#
+        Dim cartlink$ = "", cartcov$ = "", ymed# = 0, xmed# = 0, zoom As Integer, a() As String, s1#, s2#, s3#, s4#, xl#, xr#, yd#, yu#
         Dim sm$ = "", sl$ = "", ssi$ = "", b() As String, b1%, i%, maxmap%
         Dim lstar% = 0, sstar = 0, mstar%
         On Error Resume Next
@@ -868,7 +868,7 @@ Public Class Form1
         ' With no sites and no studies the bounds stay inverted. The centre is then 0,0 and the
         ' span negative, which ends at zoom 9.
         xmed = (xl + xr) / 2
-        xmin = (yu + yd) / 2
+        ymed = (yu + yd) / 2
         ' zoom is an Integer, so the product is rounded. For example, a 10-degree latitude span
         ' and a 30-degree longitude span give 1.81*max(10,15)=27.15, which becomes 27, then 5, and
         ' finally 4 after the decrement.
@@ -889,7 +889,7 @@ Public Class Form1
         html = html & "</head>" & vbCrLf
         ' Str writes a period as decimal separator whatever the locale, so the values are valid
         ' script numbers.
-        html = html & "<body style=" & Chr(34) & "margin: 1px;" & Chr(34) & " bgcolor=silver onload=" & Chr(34) & "initialize(" & Str(xmed) & "," & Str(xmin) & "," & zoom & ",2," & GetRmSetting("HomeType", "0") & ")" & Chr(34) & ">" & vbCrLf
+        html = html & "<body style=" & Chr(34) & "margin: 1px;" & Chr(34) & " bgcolor=silver onload=" & Chr(34) & "initialize(" & Str(xmed) & "," & Str(ymed) & "," & zoom & ",2," & GetRmSetting("HomeType", "0") & ")" & Chr(34) & ">" & vbCrLf
         html = html & "<div id=" & Chr(34) & "map_canvas" & Chr(34) & " style=" & Chr(34) & "width:100%;height:75vh" & Chr(34) & "></div>" & vbCrLf
         html = html & "<div style=" & Chr(34) & "width:100%;height:25%;" & Chr(34) & "><form name=" & Chr(34) & "form1" & Chr(34) & ">" & vbCrLf
         html = html & "<table width=" & Chr(34) & "100%" & Chr(34) & "><tr><th bgcolor=" & Chr(34) & "A0A0A0" & Chr(34) & "><img src="

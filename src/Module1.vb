@@ -705,7 +705,7 @@ Module Module1
     Public Sub RmStudy()
         Dim fn, t, c, lnk As String, a() As String, CpuAvail As Integer
         Dim b As Integer, i As Integer, st As String, nt As Integer
-        Dim showww As Boolean = False
+        Dim saveAndShow As Boolean = False
         Dim multip As Boolean
         On Error Resume Next
         multip = (Parameters(0) = "studies" And Val(Parameters(8)) < 0) Or Parameters(0) = "nlink" Or Parameters(0) = "ncov"
@@ -715,7 +715,7 @@ Module Module1
                 Form1.WebBrowser1.Navigate(fn)
                 Exit Sub
             Else
-                showww = True
+                saveAndShow = True
             End If
         End If
         ProcessState = 1
@@ -867,8 +867,8 @@ Module Module1
                 RelAntGain2 = AntGain(az1, azt1, el1, elv1)
                 Form1.ProgressBar1.Value = 100
                 Form1.Refresh()
-                Dim conclus As New ITM
-                b = conclus.LR(lrp, pfl, LandCoverHeight, LandCoverDensity, pflct, Sig)
+                Dim model As New ITM
+                b = model.LR(lrp, pfl, LandCoverHeight, LandCoverDensity, pflct, Sig)
                 RxMargin = SystemGain + RelAntGain1 + RelAntGain2 - lrp.pathloss
             End If
         End If
@@ -986,7 +986,7 @@ Module Module1
                 lnk = ""
             End If
             System.IO.File.WriteAllText(fn + ".html", c + t)
-            If showww Then
+            If saveAndShow Then
                 SaveStudy()
                 Form1.WebBrowser1.Navigate(Application.StartupPath + Module1.PdS + "Studies" + Module1.PdS + "RmWeb" + Parameters(51) + ".html")
             Else
@@ -1046,7 +1046,7 @@ Module Module1
         Dim cth As Double, sth As Double, x0 As Integer, y0 As Integer
         Dim v As Integer, w As Integer, pf1() As Double, tmp() As Double, t1() As Byte, az As Double
         Dim signallevel As Byte, SigReceived As Double, xreso As Double
-        Dim conclus As New ITM, tlrp As LRparms = lrp 'This thread's own copy of the parameters
+        Dim model As New ITM, tlrp As LRparms = lrp 'This thread's own copy of the parameters
         On Error Resume Next
         d0 = UBound(Sol) / 2
         x0 = d0
@@ -1069,7 +1069,7 @@ Module Module1
                 If j = 0 And i > 1 And Signal(v, w) = 0 Then j = i
             Next i
             tlrp.minrange = j
-            conclus.LR(tlrp, pf1, LandCoverHeight, LandCoverDensity, t1, tmp)
+            model.LR(tlrp, pf1, LandCoverHeight, LandCoverDensity, t1, tmp)
             az = 90 - th / DGR
             For i = j To d0
                 el2 = GetPflTilt(pf1, i <> 0)
@@ -1497,7 +1497,7 @@ Module Module1
     Private Function ExtractMap(ByVal lat As Double, ByVal lon As Double, ByVal RangeKm As Double, ByVal Qual As Integer, Optional ByVal Tiles As Boolean = False) As String
         Dim p3, p4 As Double, ilat, ilon As Integer, x0, y0, dsx, dsy As Single, pe As Double, dscale As Double
         Dim le As Integer
-        Static xx As Integer = Nothing
+        Static tilecount As Integer = Nothing
         Dim a As String = ""
         Dim c As Integer = 0
         On Error Resume Next
@@ -1536,7 +1536,7 @@ Module Module1
                 If Tiles Then
                     a += TileName(ilat, ilon) + vbCrLf 'Extract tilenames for download
                 Else
-                    Form1.ProgressBar1.Value = mper + c / xx * mper
+                    Form1.ProgressBar1.Value = mper + c / tilecount * mper
                     Form1.Refresh()
                     Application.DoEvents()
                     If ProcessState = 0 Then Exit For
@@ -1547,7 +1547,7 @@ Module Module1
             Next
             If ProcessState = 0 Then Exit For
         Next
-        xx = c
+        tilecount = c
         Return a
     End Function
 
