@@ -1142,9 +1142,9 @@ Module Module1
     End Function
 
     Private Function Elevation(ByVal lat As Double, ByVal lon As Double) As Double
-        Dim ds1s As String, fpath As String, fsub As String, t1t3a As String, trc As Boolean
-        Static Lx As Integer, Ly As Integer, LatSrtm As Integer, LonSrtm As Integer, Side1Srtm As Long, Byte1Srtm As Boolean, LoadedTile() As Byte
-        Dim s1 As Long, Lat1Srtm As Integer, Lon1Srtm As Integer, Lte3y As Integer, Lte3x As Integer
+        Dim tilefile As String, fpath As String, fsub As String, thirdsuffix As String, found As Boolean
+        Static Lx As Integer, Ly As Integer, LatSrtm As Integer, LonSrtm As Integer, Side1Srtm As Long, ThirdSrtm As Boolean, LoadedTile() As Byte
+        Dim s1 As Long, Lat1Srtm As Integer, Lon1Srtm As Integer, ThirdY As Integer, ThirdX As Integer
         Dim a, a2, b, b2, c, d, e As Long, i As Double, j As Double, k As Double, l As Double
         On Error Resume Next
         Elevation = -5000
@@ -1156,50 +1156,50 @@ Module Module1
         While lon >= 180
             lon -= 360
         End While
-        Lte3y = Int((lat - Lat1Srtm) * 9) + 1
-        Lte3x = Int((lon - Lon1Srtm) * 9) + 1
-        If LatSrtm <> Lat1Srtm Or LonSrtm <> Lon1Srtm Or (Byte1Srtm And (Lte3x <> Lx Or Lte3y <> Ly)) Then
-            Byte1Srtm = False
+        ThirdY = Int((lat - Lat1Srtm) * 9) + 1
+        ThirdX = Int((lon - Lon1Srtm) * 9) + 1
+        If LatSrtm <> Lat1Srtm Or LonSrtm <> Lon1Srtm Or (ThirdSrtm And (ThirdX <> Lx Or ThirdY <> Ly)) Then
+            ThirdSrtm = False
             Side1Srtm = 0
             LatSrtm = Lat1Srtm : LonSrtm = Lon1Srtm
-            Lx = Lte3x : Ly = Lte3y
+            Lx = ThirdX : Ly = ThirdY
             If Right(SrtmPath, 1) <> PdS Then SrtmPath = SrtmPath + PdS
             fpath = SrtmPath
-            If Lat1Srtm < 0 Then ds1s = "S" Else ds1s = "N"
-            ds1s = ds1s + Format(Math.Abs(Lat1Srtm), "00")
-            fsub = fpath + ds1s + PdS
-            If Lon1Srtm < 0 Then ds1s = ds1s + "W" Else ds1s = ds1s + "E"
-            ds1s = ds1s + Format(Math.Abs(Lon1Srtm), "000")
-            fpath = fpath + ds1s
-            fsub = fsub + ds1s
-            t1t3a = "T" + Format(Lte3y, "0") + Format(Lte3x, "0")
-            trc = False
+            If Lat1Srtm < 0 Then tilefile = "S" Else tilefile = "N"
+            tilefile = tilefile + Format(Math.Abs(Lat1Srtm), "00")
+            fsub = fpath + tilefile + PdS
+            If Lon1Srtm < 0 Then tilefile = tilefile + "W" Else tilefile = tilefile + "E"
+            tilefile = tilefile + Format(Math.Abs(Lon1Srtm), "000")
+            fpath = fpath + tilefile
+            fsub = fsub + tilefile
+            thirdsuffix = "T" + Format(ThirdY, "0") + Format(ThirdX, "0")
+            found = False
             If Lat1Srtm >= -90 And Lat1Srtm < 90 Then
-                If Dir(fpath + t1t3a + ".hgt") <> "" Then
-                    ds1s = fpath + t1t3a + ".hgt"
-                    Byte1Srtm = True
-                    trc = True
+                If Dir(fpath + thirdsuffix + ".hgt") <> "" Then
+                    tilefile = fpath + thirdsuffix + ".hgt"
+                    ThirdSrtm = True
+                    found = True
                 ElseIf Dir(fpath + ".hgt") <> "" Then
-                    ds1s = fpath + ".hgt"
-                    trc = True
+                    tilefile = fpath + ".hgt"
+                    found = True
                 ElseIf Dir(fsub + ".hgt") <> "" Then
-                    ds1s = fsub + ".hgt"
-                    trc = True
+                    tilefile = fsub + ".hgt"
+                    found = True
                 End If
             End If
-            If trc Then
-                trc = False
-                s1 = FileLen(ds1s)
+            If found Then
+                found = False
+                s1 = FileLen(tilefile)
                 If s1 > 2500000 And s1 < 3000000 Then Side1Srtm = 1201
                 If s1 > 25000000 And s1 < 30000000 Then Side1Srtm = 3601
-                If Side1Srtm > 0 Then LoadedTile = System.IO.File.ReadAllBytes(ds1s)
+                If Side1Srtm > 0 Then LoadedTile = System.IO.File.ReadAllBytes(tilefile)
             End If
         End If
         If Side1Srtm > 0 Then
             s1 = Side1Srtm - 1
-            If Byte1Srtm Then
-                i = Math.Min(0.999999, Math.Max(0, 9 * (lon - Lon1Srtm) - (Lte3x - 1))) * s1
-                j = Math.Min(0.999999, Math.Max(0, 1 - (9 * (lat - Lat1Srtm) - (Lte3y - 1)))) * s1
+            If ThirdSrtm Then
+                i = Math.Min(0.999999, Math.Max(0, 9 * (lon - Lon1Srtm) - (ThirdX - 1))) * s1
+                j = Math.Min(0.999999, Math.Max(0, 1 - (9 * (lat - Lat1Srtm) - (ThirdY - 1)))) * s1
             Else
                 i = Math.Min(0.999999, Math.Max(0, lon - Lon1Srtm)) * s1
                 j = Math.Min(0.999999, Math.Max(0, (Lat1Srtm + 1) - lat)) * s1
@@ -1243,29 +1243,29 @@ Module Module1
         ilat = Int(lat)
         ilon = Int(lon)
         If LatLcv <> ilat Or LonLcv <> ilon Then
-            Dim ns, ds1s As String
+            Dim ns, tilefile As String
             If ilat < 0 Then ns = "s" Else ns = "n"
-            If ilon < 0 Then ds1s = "w" Else ds1s = "e"
-            ds1s = UCase(ns + Format(Math.Abs(ilat), "00") + ds1s + Format(Math.Abs(ilon), "000")) + ".lcv"
+            If ilon < 0 Then tilefile = "w" Else tilefile = "e"
+            tilefile = UCase(ns + Format(Math.Abs(ilat), "00") + tilefile + Format(Math.Abs(ilon), "000")) + ".lcv"
             LatLcv = ilat
             LonLcv = ilon
             SideLcv = 0
             If Right(LcvPath, 1) <> PdS Then LcvPath = LcvPath + PdS
             ns = LcvPath
-            Dim trc As Boolean = False
+            Dim found As Boolean = False
             If ilat >= -90 And ilat < 90 Then
-                If IO.File.Exists(ns + ds1s) Then
-                    trc = True
-                    ns = ns + ds1s
+                If IO.File.Exists(ns + tilefile) Then
+                    found = True
+                    ns = ns + tilefile
                 Else
-                    ns = ns + Left(ds1s, 3) + PdS
-                    If IO.File.Exists(ns + ds1s) Then
-                        trc = True
-                        ns = ns + ds1s
+                    ns = ns + Left(tilefile, 3) + PdS
+                    If IO.File.Exists(ns + tilefile) Then
+                        found = True
+                        ns = ns + tilefile
                     End If
                 End If
             End If
-            If trc Then
+            If found Then
                 s1 = FileLen(ns)
                 If s1 > 3000000 Then
                     SideLcv = 3601
@@ -1715,18 +1715,18 @@ Module Module1
         End Select
     End Function
     Public Function GetTile(ByVal tile As String, ByVal type As Integer) As String
-        Dim lj As String = "", tgr As Boolean = False
-        Dim ls As String
+        Dim url As String = "", found As Boolean = False
+        Dim ext As String
         On Error Resume Next
         DownloadedDir = ""
         DownloadedTile = ""
         If ProcessState > 0 Then
             If type > 0 Then
                 DownloadedDir = SrtmPath
-                ls = ".hgt"
+                ext = ".hgt"
             Else
                 DownloadedDir = LcvPath
-                ls = ".lcv"
+                ext = ".lcv"
             End If
             If Trim(DownloadedDir) = "" Then DownloadedDir = SrtmPath
             If DownloadedDir <> "" Then
@@ -1738,35 +1738,35 @@ Module Module1
                     End If
                 End If
                 If IO.Directory.Exists(DownloadedDir) Then
-                    tgr = Dir(DownloadedDir + tile + "*" + ls) <> ""
-                    If Not tgr Then
+                    found = Dir(DownloadedDir + tile + "*" + ext) <> ""
+                    If Not found Then
                         If IO.Directory.Exists(DownloadedDir + Left(tile, 3) + PdS) Then
-                            tgr = Dir(DownloadedDir + Left(tile, 3) + PdS + tile + "*" + ls) <> ""
+                            found = Dir(DownloadedDir + Left(tile, 3) + PdS + tile + "*" + ext) <> ""
                         End If
                     End If
                 End If
-                tile = tile + ls
+                tile = tile + ext
                 Select Case type
                     Case 3 'srtm third
-                        lj = "/srtmthird/"
+                        url = "/srtmthird/"
                     Case 2
-                        lj = "/srtm1/"  'New srtm1 (from nasa)
+                        url = "/srtm1/"  'New srtm1 (from nasa)
                     Case 1
-                        lj = "/srtm3/"
+                        url = "/srtm3/"
                     Case Else
-                        lj = "/landcover/"
+                        url = "/landcover/"
                 End Select
-                lj = DownSite + lj + tile + ".zip"
+                url = DownSite + url + tile + ".zip"
             End If
             DownloadedTile = DownloadedDir + tile
-            If Not tgr And DownSite <> "" Then
+            If Not found And DownSite <> "" Then
                 ProcessState = 2
-                Form1.Label2.Text = lj
+                Form1.Label2.Text = url
                 Form1.ProgressBar2.Value = 0
                 Form1.ProgressBar2.Visible = True
                 Form1.Label2.Visible = True
                 DownloadedFile = IO.Path.GetTempPath() + "Tile_" + Hex(Rnd() * 100000) + ".zip"
-                DownloadFile(lj, client) 'Get tile from HTTP server
+                DownloadFile(url, client) 'Get tile from HTTP server
                 While ProcessState > 1
                     Application.DoEvents()
                 End While
@@ -1785,7 +1785,7 @@ Module Module1
     Private Sub GetSrtmLcv(ByVal lat As Integer, ByVal lon As Integer, ByVal px As Double, ByVal py As Double, ByVal dscx As Double, ByVal dscy As Double)
         On Error Resume Next
         Dim a1, a2, b1, b2, x, y, w As Long, b As Double, c As Double
-        Dim imap, jmap As Long, lten As Long, xmax As Long, ymax As Long
+        Dim imap, jmap As Long, rowlen As Long, xmax As Long, ymax As Long
         Dim si As Double = UBound(Sol)
         Dim sj As Double = UBound(Sol, 2)
         While lon < -180
@@ -1795,29 +1795,29 @@ Module Module1
             lon -= 360
         End While
         Dim slon1 As Double, slat1 As Double
-        Dim tile2 As String = TileName(lat, lon)
-        Dim tile3 As String = LcvPath + PdS + tile2 + ".lcv"
-        Dim tile22 As String = LcvPath + PdS + Left(tile2, 3) + PdS + tile2 + ".lcv"
-        Dim tile0 As String = SrtmPath + PdS + Left(tile2, 3) + PdS + tile2 + ".hgt"
-        Dim tile1 As String = SrtmPath + PdS + tile2 + ".hgt"
-        If System.IO.File.Exists(tile0) Then tile1 = tile0 Else If Not System.IO.File.Exists(tile1) Then tile1 = ""
+        Dim tile As String = TileName(lat, lon)
+        Dim lcvfile As String = LcvPath + PdS + tile + ".lcv"
+        Dim lcvsub As String = LcvPath + PdS + Left(tile, 3) + PdS + tile + ".lcv"
+        Dim hgtsub As String = SrtmPath + PdS + Left(tile, 3) + PdS + tile + ".hgt"
+        Dim hgtfile As String = SrtmPath + PdS + tile + ".hgt"
+        If System.IO.File.Exists(hgtsub) Then hgtfile = hgtsub Else If Not System.IO.File.Exists(hgtfile) Then hgtfile = ""
         If UseLandcover Then
-            If System.IO.File.Exists(tile22) Then tile3 = tile22 Else If Not System.IO.File.Exists(tile3) Then tile3 = ""
+            If System.IO.File.Exists(lcvsub) Then lcvfile = lcvsub Else If Not System.IO.File.Exists(lcvfile) Then lcvfile = ""
         Else
-            tile3 = ""
+            lcvfile = ""
         End If
-        Dim lsrim As Long, bytt() As Byte
-        If tile1 <> "" Then
-            lsrim = FileLen(tile1)
-            If lsrim > 25000000 Then
-                slon1 = dscx * 3 : slat1 = dscy * 3 : lten = 7202 : xmax = 3600 : ymax = 3600
-            ElseIf lsrim > 2500000 Then
-                slon1 = dscx : slat1 = dscy : lten = 2402 : xmax = 1200 : ymax = 1200
+        Dim tilesize As Long, tiledata() As Byte
+        If hgtfile <> "" Then
+            tilesize = FileLen(hgtfile)
+            If tilesize > 25000000 Then
+                slon1 = dscx * 3 : slat1 = dscy * 3 : rowlen = 7202 : xmax = 3600 : ymax = 3600
+            ElseIf tilesize > 2500000 Then
+                slon1 = dscx : slat1 = dscy : rowlen = 2402 : xmax = 1200 : ymax = 1200
             Else
-                lten = 0
+                rowlen = 0
             End If
-            If lten > 0 Then
-                bytt = System.IO.File.ReadAllBytes(tile1)
+            If rowlen > 0 Then
+                tiledata = System.IO.File.ReadAllBytes(hgtfile)
                 jmap = Math.Max(0, py)
                 Do
                     b = (jmap - py) * slat1
@@ -1828,18 +1828,18 @@ Module Module1
                             c = (imap - px) * slon1
                             x = Int(c) : c = c - x
                             If x >= 0 And x < xmax Then
-                                w = x * 2 + y * lten
-                                a1 = bytt(w) * 256 + bytt(w + 1)
-                                If bytt(w) > 127 Then a1 = a1 - 65536
+                                w = x * 2 + y * rowlen
+                                a1 = tiledata(w) * 256 + tiledata(w + 1)
+                                If tiledata(w) > 127 Then a1 = a1 - 65536
                                 w = w + 2
-                                a2 = bytt(w) * 256 + bytt(w + 1)
-                                If bytt(w) > 127 Then a2 = a2 - 65536
-                                w = w + lten - 2
-                                b1 = bytt(w) * 256 + bytt(w + 1)
-                                If bytt(w) > 127 Then b1 = b1 - 65536
+                                a2 = tiledata(w) * 256 + tiledata(w + 1)
+                                If tiledata(w) > 127 Then a2 = a2 - 65536
+                                w = w + rowlen - 2
+                                b1 = tiledata(w) * 256 + tiledata(w + 1)
+                                If tiledata(w) > 127 Then b1 = b1 - 65536
                                 w = w + 2
-                                b2 = bytt(w) * 256 + bytt(w + 1)
-                                If bytt(w) > 127 Then b2 = b2 - 65536
+                                b2 = tiledata(w) * 256 + tiledata(w + 1)
+                                If tiledata(w) > 127 Then b2 = b2 - 65536
                                 If a1 > -1000 And a2 > -1000 And b1 > -1000 And b2 > -1000 Then
                                     Sol(imap, sj - jmap) = CInt(
                                         (((a1 * (1 - c)) + (a2 * c)) * (1 - b)) +
@@ -1855,18 +1855,18 @@ Module Module1
                 Loop Until jmap > sj Or y > ymax
             End If
         End If
-        If tile3 <> "" Then
-            lsrim = FileLen(tile3)
-            If lsrim > 3000000 Then
-                slon1 = dscx * 3 : slat1 = dscy * 3 : lten = 3601 : xmax = 3600 : ymax = 3600
-            ElseIf lsrim < 20000 Then
-                slon1 = dscx * 0.1 : slat1 = dscy * 0.1 : lten = 121 : xmax = 120 : ymax = 120
-            ElseIf lsrim < 300000 Then
-                slon1 = dscx * 0.3 : slat1 = dscy * 0.3 : lten = 361 : xmax = 360 : ymax = 360
+        If lcvfile <> "" Then
+            tilesize = FileLen(lcvfile)
+            If tilesize > 3000000 Then
+                slon1 = dscx * 3 : slat1 = dscy * 3 : rowlen = 3601 : xmax = 3600 : ymax = 3600
+            ElseIf tilesize < 20000 Then
+                slon1 = dscx * 0.1 : slat1 = dscy * 0.1 : rowlen = 121 : xmax = 120 : ymax = 120
+            ElseIf tilesize < 300000 Then
+                slon1 = dscx * 0.3 : slat1 = dscy * 0.3 : rowlen = 361 : xmax = 360 : ymax = 360
             Else
-                slon1 = dscx : slat1 = dscy : lten = 1201 : xmax = 1200 : ymax = 1200
+                slon1 = dscx : slat1 = dscy : rowlen = 1201 : xmax = 1200 : ymax = 1200
             End If
-            bytt = System.IO.File.ReadAllBytes(tile3)
+            tiledata = System.IO.File.ReadAllBytes(lcvfile)
             jmap = Math.Max(0, py)
             Do
                 b = (jmap - py) * slat1
@@ -1877,8 +1877,8 @@ Module Module1
                         c = (imap - px) * slon1
                         x = Int(c) : c = c - x
                         If x >= 0 And x < xmax Then
-                            w = x + y * lten
-                            Clutter(imap, sj - jmap) = bytt(w)
+                            w = x + y * rowlen
+                            Clutter(imap, sj - jmap) = tiledata(w)
                         End If
                         imap = imap + 1
                     Loop Until imap > si Or x > xmax
