@@ -472,7 +472,7 @@ Public Class Form1
                     colsitesec = colsitesec & "<option value=" & Chr(34) & CStr(i) & Chr(34) & ">" & d(0) & "</option>" & vbCrLf
                     html &= "b[" & i & "]=['"
                     For ns = 0 To im
-                        If ns <= UBound(d) Then html &= d(ns) Else html = html & ""
+                        If ns <= UBound(d) Then html &= d(ns)
                         If ns < im Then
                             html &= "','"
                         Else
@@ -824,8 +824,7 @@ Public Class Form1
         t1 = LoadSites()
         If t1 <> "" Then
             Dim s = Split(t1, vbCrLf)
-            Dim n = LBound(s), m = UBound(s)
-            For t = n To m
+            For t = LBound(s) To UBound(s)
                 t1 = s(t)
                 If t1 <> "" Then
                     b = Split(t1, Chr(9))

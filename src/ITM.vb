@@ -63,12 +63,11 @@ Public Class ITM
         klim = prm.climate : kdv = prm.mdvar : reflex = (prm.IFmode <> 2)
         zt = InvQ(prm.time / 100) : zl = InvQ(prm.location / 100) : zc = InvQ(prm.situation / 100)
         first = Math.Max(1, prm.minrange)
-        Dim eps As Double = prm.epsilon, sgm As Double = prm.sigma, pol As Integer = prm.polarization
         If n < 1 OrElse xi <= 0 OrElse fMHz <= 0 Then
             prm.WeatherFlag = 4
             Return 4
         End If
-        Prepare(eps, sgm, pol)
+        Prepare(prm.epsilon, prm.sigma, prm.polarization)
         For i = first To n
             loss = SubPath(pfl, i, xi, LandH, LandD, pflct)
             Sig(i + 3) = loss

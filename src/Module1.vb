@@ -1654,9 +1654,8 @@ Module Module1
         On Error Resume Next
         Using m As New IO.MemoryStream
             image.Save(m, System.Drawing.Imaging.ImageFormat.Png)
-            Dim s As String = Convert.ToBase64String(m.ToArray)
+            ImageToBase64String = "'data:image/PNG;base64," + Convert.ToBase64String(m.ToArray) + "'"
             m.Close()
-            ImageToBase64String = "'data:image/PNG;base64," + s + "'"
         End Using
     End Function
 
@@ -2011,8 +2010,8 @@ Module Module1
 
     Private Sub client_ProgressChanged(ByVal sender As Object, ByVal e As DownloadProgressChangedEventArgs)
         On Error Resume Next
-        Dim bytesIn As Double = Double.Parse(e.BytesReceived.ToString())
-        Dim totalBytes As Double = Double.Parse(e.TotalBytesToReceive.ToString())
+        Dim bytesIn As Double = e.BytesReceived
+        Dim totalBytes As Double = e.TotalBytesToReceive
         Form1.ProgressBar2.Value = CInt(bytesIn / totalBytes * 20) * 5
     End Sub
 
@@ -2054,7 +2053,6 @@ Module Module1
         ' Given an array of terrain heights (pfl()),
         ' with Length = n, Returns the tilt between 1st and nth point of a profile (in degrees).
         Dim dfm, xms, zms, xd As Double
-        Dim result As Double
         On Error Resume Next
         If n = 0 Then n = pfl(1)
         dfm = n * pfl(2) / 6367444.657
@@ -2068,8 +2066,7 @@ Module Module1
         End If
         xd = Math.Sqrt(xms * xms + zms * zms - 2 * xms * zms * Math.Cos(dfm))
         ' Result
-        result = Math.Atan2(Math.Sin(dfm) / xd * zms, (xms * xms + xd * xd - zms * zms) / 2 / xms / xd) / DGR - 90
-        Return result
+        Return Math.Atan2(Math.Sin(dfm) / xd * zms, (xms * xms + xd * xd - zms * zms) / 2 / xms / xd) / DGR - 90
     End Function
     Public Function AntennaList() As String
         Dim antlist As String = "Omni|Cardio|Corner|Ellipse|Yagi"
