@@ -1301,7 +1301,7 @@ Module Module1
         Dim J As Integer, M As Integer
         Dim fmy As Double, zmy As Double
         Dim vmin As Single, th1 As Single
-        Dim unre(3) As Single, dsh(3) As Single
+        Dim lastfresnel(3) As Single, fresnel(3) As Single
         Dim g0 As Double, g1 As Double, th2 As Double, ad As Double, aa As Double, hd As Double
         Dim prn(2005) As Double, pkm As Double, lc As Double, pt As Double
         Dim tstr As String = ""
@@ -1396,33 +1396,33 @@ Module Module1
 
             vmin = fmy
             For J = 1 To 3 'Initialize vertical drawing step
-                unre(J) = 0
+                lastfresnel(J) = 0
             Next J
             For J = 1 To M
                 aa = J / M 'Progress along path
                 th2 = 1 - aa
                 'reference for tangent point at Fresnel zone 1
-                dsh(1) = CSng(Math.Sqrt(th2 * aa * pkm / lrp.freq) / 0.001827906)
-                dsh(2) = CSng(dsh(1) * Math.Sqrt(2))
-                dsh(3) = CSng(dsh(1) * Math.Sqrt(3))
+                fresnel(1) = CSng(Math.Sqrt(th2 * aa * pkm / lrp.freq) / 0.001827906)
+                fresnel(2) = CSng(fresnel(1) * Math.Sqrt(2))
+                fresnel(3) = CSng(fresnel(1) * Math.Sqrt(3))
                 th1 = CSng(fmy * th2 + zmy * aa)
                 For J1 = 1 To 3 'Display first 3 Fresnel zones
                     ptri(0).X = fnx(J - 1)
-                    ptri(0).Y = fny(vmin - unre(J1))
+                    ptri(0).Y = fny(vmin - lastfresnel(J1))
                     ptri(1).X = fnx(J)
-                    ptri(1).Y = fny(th1 - dsh(J1))
+                    ptri(1).Y = fny(th1 - fresnel(J1))
                     plo(0).X = ptri(0).X
-                    plo(0).Y = fny(vmin + unre(J1))
+                    plo(0).Y = fny(vmin + lastfresnel(J1))
                     plo(1).X = ptri(1).X
-                    plo(1).Y = fny(th1 + dsh(J1))
+                    plo(1).Y = fny(th1 + fresnel(J1))
                     oGr.DrawLine(LdTck, ptri(0), ptri(1))
                     oGr.DrawLine(LdTck, plo(0), plo(1))
-                    unre(J1) = dsh(J1)
+                    lastfresnel(J1) = fresnel(J1)
                 Next J1
                 vmin = th1
                 If th2 > 0 And aa > 0 Then
                     th1 = th1 - prn(J + 3)
-                    th1 = th1 / dsh(1)
+                    th1 = th1 / fresnel(1)
                     If th1 < hd Then hd = th1
                 End If
             Next J
@@ -2089,13 +2089,13 @@ Module Module1
         ' All arguments are in degrees.
         Static cop, sip, sinl, cot, sir, ocy, ocz, cor As Double
         Static aamax, aemax As Single
-        Static cch As Boolean
-        Dim czen, elvr, yz, yx, xb, xh, xa, temp, usc, slj, Azt, sjh, sjl As Double
+        Static cached As Boolean
+        Dim czen, elvr, yz, yx, xb, xh, xa, temp, relelv, relazt, Azt, sjh, sjl As Double
         On Error Resume Next
-        If Not cch Or AntAzt <> aamax Or AntElv <> aemax Then
+        If Not cached Or AntAzt <> aamax Or AntElv <> aemax Then
             aamax = AntAzt
             aemax = AntElv
-            cch = True 'Since AntGain can be slow when called by the Longley-Rice routines, we
+            cached = True 'Since AntGain can be slow when called by the Longley-Rice routines, we
             'avoid recomputing this data unless the antenna pointing angles are changed
             czen = (90 - AntAzt) * DGR
             elvr = AntElv * DGR
@@ -2117,23 +2117,23 @@ Module Module1
         xh = cop * yz + sip * yx
         xa = sinl * yz + cot * yx + sir * xb
         temp = ocy * yz + ocz * yx + cor * xb
-        slj = Math.Round(90 - Math.Atan2(xa, xh) / DGR, 1)
-        usc = Math.Round(Math.Atan2(temp, Math.Sqrt(xh * xh + xa * xa)) / DGR, 1)
-        While slj < 0
-            slj = slj + 360
+        relazt = Math.Round(90 - Math.Atan2(xa, xh) / DGR, 1)
+        relelv = Math.Round(Math.Atan2(temp, Math.Sqrt(xh * xh + xa * xa)) / DGR, 1)
+        While relazt < 0
+            relazt = relazt + 360
         End While
-        While slj >= 360
-            slj = slj - 360
+        While relazt >= 360
+            relazt = relazt - 360
         End While
-        If usc > 180 Then usc = usc - 360
-        If usc = 90 Then
+        If relelv > 180 Then relelv = relelv - 360
+        If relelv = 90 Then
             AntGain = CSng(AntGV(0))
         Else
-            If slj > 180 Then Azt = 360 - slj Else Azt = slj
+            If relazt > 180 Then Azt = 360 - relazt Else Azt = relazt
             sjh = Azt / 180
             sjl = 1 - sjh
-            AntGain = CSng((AntGH(slj) - AntGV(90) * sjl - AntGV(270) * sjh) * (1 - Math.Abs(usc) / 90))
-            AntGain = CSng(AntGain + AntGV(90 - usc) * sjl + AntGV(270 + usc) * sjh)
+            AntGain = CSng((AntGH(relazt) - AntGV(90) * sjl - AntGV(270) * sjh) * (1 - Math.Abs(relelv) / 90))
+            AntGain = CSng(AntGain + AntGV(90 - relelv) * sjl + AntGV(270 + relelv) * sjh)
         End If
         AntGain = Math.Round(AntGain, 2)
     End Function
