@@ -34,7 +34,7 @@ Module Module1
     Dim DownloadedFile As String, DownloadedTile As String, DownloadedDir As String, mper As Integer
     Dim client As New WebClient
     Public DocFile As String, RmTemp As String, FilePrefix
-    Private lrp As LRparms, pfl() As Double, Sig() As Double, pflct() As Byte, thmin As Double, thmax As Double, covprog As Double
+    Private lrp As LRparms, pfl() As Double, Sig() As Double, pflct() As Byte, covprog As Double
     Public CpuToUse As Integer
     Public iconW As Integer, iconH As Integer
     Public PdS As String
@@ -1004,7 +1004,7 @@ Module Module1
     End Sub
 
     Public Sub DoCoverage()
-        Dim v As Double = 2 * Math.PI
+        Dim v As Double = 2 * Math.PI, thmin As Double, thmax As Double
         On Error Resume Next
         covprog = 0
         ProcessState = CpuToUse + 1 'Will decrease to 1 when last thread finishes
